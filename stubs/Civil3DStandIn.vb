@@ -17,7 +17,7 @@ Module Host
         Dim types As Type() = Assembly.LoadFrom(args(1)).GetTypes
         Dim apps = types.Where(Function(t) GetType(IExtensionApplication).IsAssignableFrom(t)).Select(Function(t) CType(Activator.CreateInstance(t), IExtensionApplication)).ToList
         apps.ForEach(Sub(a) a.Initialize())
-        Dim commands = types.SelectMany(Function(t) t.GetMethods).Where(Function(m) m.IsDefined(GetType(CommandMethodAttribute)))
+        Dim commands = types.SelectMany(Function(t) t.GetMethods).Where(Function(m) m.IsDefined(GetType(CommandMethodAttribute))).ToList
         Do
             Console.Write(vbLf & "Command: ")
             Dim name As String = Console.ReadLine
