@@ -1,4 +1,4 @@
-'' A plain stand-in for AutoCAD Civil 3D, not rebuilt here: the API members that src/Commands.vb calls,
+' A plain stand-in for AutoCAD Civil 3D, not rebuilt here: the API members that src/Commands.vb calls,
 ' and the host's part: Civil3DStandIn.exe <drawing.xml> <plug-in dll> opens the drawing, loads the plug-in
 ' and runs the commands typed on standard input.
 Module Host
