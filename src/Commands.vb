@@ -42,7 +42,7 @@ Public Class Commands
         ' exit before any transaction starts.
         If entRes.Status <> PromptStatus.OK Then Exit Sub
 
-        Using db As Database = HostApplicationServices.WorkingDatabase
+        Dim db As Database = HostApplicationServices.WorkingDatabase
             Using tr As Transaction = db.TransactionManager.StartTransaction
 
                 Try
@@ -66,7 +66,6 @@ Public Class Commands
                 Catch
                 End Try
             End Using
-        End Using
     End Sub
 
 End Class

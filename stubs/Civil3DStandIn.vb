@@ -98,8 +98,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Next
         End Sub
 
-        ' The drawing stays open after a command disposes it.
+        ' Disposing the database closes the drawing: its objects are gone.
         Public Sub Dispose() Implements IDisposable.Dispose
+            Objects.Clear()
         End Sub
     End Class
 

@@ -23,7 +23,7 @@ Public Class CommandsTests
 
     <Fact>
     Public Sub ListsStationLabelGroupsWithEquationsAndStyles()
-        Dim output As String = RunHost("GetAlignmentStationLabelStyles", "2A")
+        Dim output As String = RunHost("GetAlignmentStationLabelStyles", "2A", "GetAlignmentStationLabelStyles", "2A")
         Assert.EndsWith("Select alignment object or <exit>: " &
                         vbLf & "MajorStation From Station: 0+00.00 to Station: 17+34.56 | Style is Major Station Ticks" &
                         vbLf & "MinorStation From Station: 2+50.00 to Station: 12+50.00 | Style is Minor Station Ticks" &
