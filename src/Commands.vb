@@ -43,29 +43,29 @@ Public Class Commands
         If entRes.Status <> PromptStatus.OK Then Exit Sub
 
         Dim db As Database = HostApplicationServices.WorkingDatabase
-            Using tr As Transaction = db.TransactionManager.StartTransaction
+        Using tr As Transaction = db.TransactionManager.StartTransaction
 
-                Try
-                    Dim aln As Alignment = tr.GetObject(entRes.ObjectId, OpenMode.ForRead)
+            Try
+                Dim aln As Alignment = tr.GetObject(entRes.ObjectId, OpenMode.ForRead)
 
-                    Dim slblGroupIds As ObjectIdCollection = aln.GetLabelGroupIds
-                    For Each slgid As ObjectId In slblGroupIds
-                        Dim slg As Autodesk.AutoCAD.DatabaseServices.DBObject = tr.GetObject(slgid, OpenMode.ForRead)
-                        ' An alignment's label groups can be of other types; only station label
-                        ' groups are listed, others are skipped.
-                        If TypeOf slg Is AlignmentStationLabelGroup Then
-                            Dim labelGrp As AlignmentStationLabelGroup = slg
-                            Dim style As LabelStyle = tr.GetObject(labelGrp.StyleId, OpenMode.ForRead)
-                            ' Range ends are printed as station strings with station equations
-                            ' applied.
-                            ed.WriteMessage(vbLf & labelGrp.LabelType.ToString & " From Station: " & aln.GetStationStringWithEquations(labelGrp.RangeStart) & _
-                                            " to Station: " & aln.GetStationStringWithEquations(labelGrp.RangeEnd) & _
-                                            " | Style is " & style.Name)
-                        End If
-                    Next
-                Catch
-                End Try
-            End Using
+                Dim slblGroupIds As ObjectIdCollection = aln.GetLabelGroupIds
+                For Each slgid As ObjectId In slblGroupIds
+                    Dim slg As Autodesk.AutoCAD.DatabaseServices.DBObject = tr.GetObject(slgid, OpenMode.ForRead)
+                    ' An alignment's label groups can be of other types; only station label
+                    ' groups are listed, others are skipped.
+                    If TypeOf slg Is AlignmentStationLabelGroup Then
+                        Dim labelGrp As AlignmentStationLabelGroup = slg
+                        Dim style As LabelStyle = tr.GetObject(labelGrp.StyleId, OpenMode.ForRead)
+                        ' Range ends are printed as station strings with station equations
+                        ' applied.
+                        ed.WriteMessage(vbLf & labelGrp.LabelType.ToString & " From Station: " & aln.GetStationStringWithEquations(labelGrp.RangeStart) & _
+                                        " to Station: " & aln.GetStationStringWithEquations(labelGrp.RangeEnd) & _
+                                        " | Style is " & style.Name)
+                    End If
+                Next
+            Catch
+            End Try
+        End Using
     End Sub
 
 End Class
